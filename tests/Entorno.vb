@@ -3,6 +3,8 @@
 ' MariaDB y el sustituto de SQL Server los arranca antes stubs/preparar.sh.
 Public Module Entorno
     Public ReadOnly Raiz As String = BuscarRaiz(AppContext.BaseDirectory)
+    ' Día en que se cargaron los datos de ejemplo (sus fechas son relativas a él)
+    Public DiaCarga As Date
 
     Private Function BuscarRaiz(carpeta As String) As String
         Return If(Directory.Exists(Path.Combine(carpeta, "stubs")), carpeta, BuscarRaiz(Path.GetDirectoryName(carpeta.TrimEnd("/"c))))
@@ -25,6 +27,7 @@ Public Module Entorno
         Using conn = Conexion(), cmd As New MySqlCommand(sql & vbLf & "USE Parkingestion;" & ajustes, conn)
             cmd.ExecuteNonQuery()
         End Using
+        DiaCarga = CDate(Consultar("SELECT CURDATE()").Rows(0)(0))
     End Sub
 
     Public Function Consultar(sql As String) As DataTable
@@ -54,7 +57,7 @@ Public Module Entorno
 
     ' Filtro de DataTable.Select para el día de hace n días
     Public Function Dia(n As Integer) As String
-        Return "#" & Today.AddDays(-n).ToString("MM\/dd\/yyyy") & "#"
+        Return "#" & DiaCarga.AddDays(-n).ToString("MM\/dd\/yyyy") & "#"
     End Function
 End Module
 

@@ -106,7 +106,7 @@ Public Class PruebasTrabajos
         Assert.Equal({121.0, 0}, Valores(completada, "ge_datafono", "ge_caja"))
         Assert.Equal("TARJETA", CStr(completada("ge_forma_pago")))
         Assert.Equal("PENDIENTE", CStr(Factura(facturas, "ge_factura = 'F-2'")("ge_forma_pago"))) ' total 0: no se toca
-        Assert.Equal(999.0, Valores(Consultar($"SELECT * FROM historico_facturado WHERE idparking = 1 AND dia = CURDATE() - INTERVAL 4 DAY").Rows(0), "facturado")(0))
+        Assert.Equal(999.0, Valores(Consultar("SELECT * FROM historico_facturado").Select($"idparking = 1 AND dia = {Dia(4)}").Single(), "facturado")(0))
         Arrancar()
         Assert.Equal(primera, cuentas())
     End Sub
@@ -134,12 +134,12 @@ Public Class PruebasTrabajos
 
     <Fact>
     Public Sub AgruparYSumar_SumaPorParkingYDia()
-        Dim datos = FormatDataTable()
-        datos.Rows.Add(3, "MisParkings", Today.AddHours(9), 10.5D, "Reservas")
-        datos.Rows.Add(3, "ElParking", Today.AddHours(20), 4.5D, "Reservas")
-        datos.Rows.Add(3, "TelPark", Today.AddDays(1), 1D, "Reservas")
-        datos.Rows.Add(2, "TelPark", Today, 7D, "Reservas")
+        Dim datos = FormatDataTable(), dia = #12/1/2026#
+        datos.Rows.Add(3, "MisParkings", dia.AddHours(9), 10.5D, "Reservas")
+        datos.Rows.Add(3, "ElParking", dia.AddHours(20), 4.5D, "Reservas")
+        datos.Rows.Add(3, "TelPark", dia.AddDays(1), 1D, "Reservas")
+        datos.Rows.Add(2, "TelPark", dia, 7D, "Reservas")
         Dim agrupada = AgruparYSumar(datos).AsEnumerable().Select(Function(r) (r("parking"), r("dia"), r("importe_total")))
-        Assert.Equal({(CObj(3), CObj(Today), CObj(15D)), (3, Today.AddDays(1), 1D), (2, Today, 7D)}, agrupada)
+        Assert.Equal({(CObj(3), CObj(dia), CObj(15D)), (3, dia.AddDays(1), 1D), (2, dia, 7D)}, agrupada)
     End Sub
 End Class
