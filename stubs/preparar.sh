@@ -9,7 +9,7 @@ export DEBIAN_FRONTEND=noninteractive
 if ! command -v mariadbd >/dev/null; then
   apt-get install -y -qq mariadb-server >/dev/null
 fi
-if ! mysqladmin ping --silent 2>/dev/null; then
+if ! mysqladmin ping --silent >/dev/null 2>&1; then
   /etc/init.d/mariadb start >/dev/null
 fi
 mysql -e "CREATE USER IF NOT EXISTS 'historico'@'127.0.0.1' IDENTIFIED BY 'historico';
