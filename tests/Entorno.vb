@@ -10,12 +10,13 @@ Public Module Entorno
         Return If(Directory.Exists(Path.Combine(carpeta, "stubs")), carpeta, BuscarRaiz(Path.GetDirectoryName(carpeta.TrimEnd("/"c))))
     End Function
 
-    ' Conexión a MariaDB con el servidor y el usuario de la cadena misparkings de src/App.config
+    ' Servidor y usuario de MariaDB: los de la cadena misparkings de src/App.config, leída una vez
+    Private ReadOnly cadenaMaria As String = New MySqlConnectionStringBuilder(
+        XDocument.Load(Path.Combine(Raiz, "src", "App.config"))...<add>.Single(Function(a) a.@name = "misparkings").@connectionString) With {
+        .Database = "", .AllowUserVariables = True}.ConnectionString
+
     Private Function Conexion() As MySqlConnection
-        Dim config = XDocument.Load(Path.Combine(Raiz, "src", "App.config"))
-        Dim cadena As New MySqlConnectionStringBuilder(config...<add>.Single(Function(a) a.@name = "misparkings").@connectionString) With {
-            .Database = "", .AllowUserVariables = True}
-        Dim conn As New MySqlConnection(cadena.ConnectionString)
+        Dim conn As New MySqlConnection(cadenaMaria)
         conn.Open()
         Return conn
     End Function
