@@ -352,6 +352,8 @@ Module Program
                                            End Try
                                        End If
                                    End Using
+                               Catch ex As Exception
+                                   EscribirLog($"[ERROR] Histórico Parking ID {p.Item1}: {ex.Message}")
                                Finally
                                    semaforo.Release()
                                End Try
@@ -442,7 +444,8 @@ Module Program
         Using sqlcommand As New MySqlCommand(sqlclause, myConn)
             sqlcommand.CommandTimeout = 300
             sqlcommand.Parameters.AddWithValue("@desde", inicio)
-            sqlcommand.Parameters.AddWithValue("@hasta", fin)
+            ' Hasta el final del último día: ct_dateTime lleva hora y las retiradas de ese día no se pierden
+            sqlcommand.Parameters.AddWithValue("@hasta", fin.AddDays(1).AddTicks(-1))
             Using myreader As MySqlDataReader = sqlcommand.ExecuteReader()
                 While myreader.Read()
                     If Not IsDBNull(myreader("IMPORTE")) Then
@@ -1004,7 +1007,7 @@ Module Program
         Return ultimo_id_equinsa
     End Function
     Public Function bulscar_ultimo_id_gb() As Date
-        Dim ultimo_id_gb As Date
+        Dim ultimo_id_gb As Date = "01/01/2000"
         Using myconn As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
             myconn.Open()
             Using command As New SqlCommand("SELECT TOP (1) [ge_fecha] FROM [Parkingestion].[dbo].[gestoria] order by ge_fecha DESC", myconn)

@@ -1,7 +1,7 @@
 -- Datos de ejemplo para el arranque local y las pruebas: un parking de cada tipo y unos días de
 -- movimientos en todas las bases (Parkingestion, saga, 3access, parkapp). Fechas relativas al día
--- en que se cargan (d2 = hace 2 días, d3 = hace 3 días...).
-SET @d2 = CURDATE() - INTERVAL 2 DAY, @d3 = CURDATE() - INTERVAL 3 DAY, @d4 = CURDATE() - INTERVAL 4 DAY;
+-- en que se cargan (d1 = ayer, d2 = hace 2 días, d3 = hace 3 días...).
+SET @d1 = CURDATE() - INTERVAL 1 DAY, @d2 = CURDATE() - INTERVAL 2 DAY, @d3 = CURDATE() - INTERVAL 3 DAY, @d4 = CURDATE() - INTERVAL 4 DAY;
 USE Parkingestion;
 INSERT INTO parking VALUES
   (1, 'Parking Centro', 1, NULL, 'Grupo Ralrovex', NULL, NULL, NULL, NULL, NULL),
@@ -55,12 +55,13 @@ USE `3access`;
 INSERT INTO payment VALUES
   (1, 10.00, 1, @d3 + INTERVAL 10 HOUR, 0, 0), (2, 20.00, 2, @d3 + INTERVAL 11 HOUR, 0, 0),
   (3, 30.00, 1, @d3 + INTERVAL 12 HOUR, 0, 0), (4, 15.00, 3, @d2 + INTERVAL 9 HOUR, 0, 0),
-  (5, 99.00, 1, @d2 + INTERVAL 10 HOUR, 1, 0), (6, 50.00, 8, @d2 + INTERVAL 11 HOUR, 0, 0);
+  (5, 99.00, 1, @d2 + INTERVAL 10 HOUR, 1, 0), (6, 50.00, 8, @d2 + INTERVAL 11 HOUR, 0, 0),
+  (7, 12.00, 1, @d1 + INTERVAL 9 HOUR, 0, 0);
 INSERT INTO payment_product VALUES (3, 30.00, 'Actualización de suscripción'), (2, 5.00, 'Lavado exterior');
 INSERT INTO terminal VALUES (1, 3);
-INSERT INTO cashTransaction VALUES (1, 200.00, 2, @d3 + INTERVAL 18 HOUR, 'retirada');
+INSERT INTO cashTransaction VALUES (1, 200.00, 2, @d3 + INTERVAL 18 HOUR, 'retirada'), (1, 80.00, 2, @d1 + INTERVAL 18 HOUR, 'retirada');
 INSERT INTO access VALUES (1, NULL, 1, @d3 + INTERVAL 9 HOUR), (2, 5, 1, @d3 + INTERVAL 10 HOUR),
-  (3, NULL, 2, @d3 + INTERVAL 11 HOUR), (4, NULL, 1, @d2 + INTERVAL 8 HOUR);
+  (3, NULL, 2, @d3 + INTERVAL 11 HOUR), (4, NULL, 1, @d2 + INTERVAL 8 HOUR), (5, NULL, 1, @d1 + INTERVAL 9 HOUR);
 INSERT INTO client VALUES (1, 'Ana', 'López', '12345678Z', '28020');
 INSERT INTO invoice VALUES
   (101, 1, @d3 + INTERVAL 10 HOUR, 1, NULL, 'T-101', NULL, 1, 1, 0, 10.00, 1),

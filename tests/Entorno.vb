@@ -15,7 +15,7 @@ Public Module Entorno
         XDocument.Load(Path.Combine(Raiz, "src", "App.config"))...<add>.Single(Function(a) a.@name = "misparkings").@connectionString) With {
         .Database = "", .AllowUserVariables = True}.ConnectionString
 
-    Private Function Conexion() As MySqlConnection
+    Public Function Conexion() As MySqlConnection
         Dim conn As New MySqlConnection(cadenaMaria)
         conn.Open()
         Return conn

@@ -30,6 +30,7 @@ Public Class PruebasTrabajos
     Public Sub J3_HistoricoImasDtresConRotacionApps()
         Assert.Equal({25, 30, 40, 20, 35, 2, 1, 1, 200, 7.5}, Valores(base.DiaHistorico(3, 3), "facturado", "fabonado", "fcaja", "fbanco", "cbabonado", "total", "rotacion", "abonado_reserva", "retiradas", "frotacionapps"))
         Assert.Equal({15.0, 0, 15}, Valores(base.DiaHistorico(3, 2), "facturado", "fcaja", "fbanco"))
+        Assert.Equal(80.0, Valores(base.DiaHistorico(3, 1), "retiradas")(0)) ' retirada de ayer por la tarde
     End Sub
 
     <Fact>
@@ -80,6 +81,10 @@ Public Class PruebasTrabajos
     Public Sub J8_OperacionesGrupoRalrovexSinFactura()
         Assert.Equal({1L, 2, 900}, base.Gestoria.AsEnumerable().Select(Function(r) CLng(r("ge_id_operacion"))).OrderBy(Function(n) n))
         Assert.Equal({20.0, 0, 20}, Valores(Factura(base.Gestoria, "ge_id_operacion = 2"), "ge_datafono", "ge_caja", "ge_total"))
+        ' Primera ejecución, con gestoria vacía: toma las operaciones desde el año 2000
+        CargarDatos("DELETE FROM gestoria;")
+        Assert.Contains("=== PROCESO COMPLETADO CON ÉXITO ===", Arrancar())
+        Assert.Equal({1L, 2, 5}, Consultar("SELECT ge_id_operacion FROM gestoria ORDER BY 1").AsEnumerable().Select(Function(r) CLng(r(0))))
     End Sub
 
     <Fact>
@@ -90,6 +95,20 @@ Public Class PruebasTrabajos
         Assert.Contains("[ERROR] Gestoría Equinsa ID 2:", salida)
         Assert.Contains("=== PROCESO COMPLETADO CON ÉXITO ===", salida)
         Assert.Equal({1L, 3}, Consultar("SELECT DISTINCT idparking FROM historico_facturado WHERE facturado <> 999 ORDER BY 1").AsEnumerable().Select(Function(r) CLng(r(0))))
+        ' La consulta central de un parking de Grupo Ralrovex agota su tiempo (tabla bloqueada): se registra y sigue
+        CargarDatos()
+        Using bloqueo = Conexion(), cmd As New MySqlCommand("SET GLOBAL lock_wait_timeout = 2; LOCK TABLES Parkingestion.exit_tickets WRITE;", bloqueo)
+            cmd.ExecuteNonQuery()
+            Try
+                salida = Arrancar()
+            Finally
+                cmd.CommandText = "SET GLOBAL lock_wait_timeout = DEFAULT"
+                cmd.ExecuteNonQuery()
+            End Try
+        End Using
+        Assert.Contains("[ERROR] Histórico Parking ID 1:", salida)
+        Assert.Contains("=== PROCESO COMPLETADO CON ÉXITO ===", salida)
+        Assert.Equal({2L, 3}, Consultar("SELECT DISTINCT idparking FROM historico_facturado WHERE facturado <> 999 ORDER BY 1").AsEnumerable().Select(Function(r) CLng(r(0))))
     End Sub
 
     <Fact>
