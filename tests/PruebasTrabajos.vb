@@ -91,10 +91,11 @@ Public Class PruebasTrabajos
     Public Sub J9_ParkingConContrasenaErroneaNoDetieneLaEjecucion()
         CargarDatos("UPDATE parking SET bbdd_pass = 'incorrecta' WHERE idparking = 2;")
         Dim salida = Arrancar()
+        Dim volcados = Function() Consultar("SELECT DISTINCT idparking FROM historico_facturado WHERE facturado <> 999 ORDER BY 1").AsEnumerable().Select(Function(r) CLng(r(0)))
         Assert.Contains("[ERROR] Histórico Parking ID 2:", salida)
         Assert.Contains("[ERROR] Gestoría Equinsa ID 2:", salida)
         Assert.Contains("=== PROCESO COMPLETADO CON ÉXITO ===", salida)
-        Assert.Equal({1L, 3}, Consultar("SELECT DISTINCT idparking FROM historico_facturado WHERE facturado <> 999 ORDER BY 1").AsEnumerable().Select(Function(r) CLng(r(0))))
+        Assert.Equal({1L, 3}, volcados())
         ' La consulta central de un parking de Grupo Ralrovex agota su tiempo (tabla bloqueada): se registra y sigue
         CargarDatos()
         Using bloqueo = Conexion(), cmd As New MySqlCommand("SET GLOBAL lock_wait_timeout = 2; LOCK TABLES Parkingestion.exit_tickets WRITE;", bloqueo)
@@ -108,7 +109,7 @@ Public Class PruebasTrabajos
         End Using
         Assert.Contains("[ERROR] Histórico Parking ID 1:", salida)
         Assert.Contains("=== PROCESO COMPLETADO CON ÉXITO ===", salida)
-        Assert.Equal({2L, 3}, Consultar("SELECT DISTINCT idparking FROM historico_facturado WHERE facturado <> 999 ORDER BY 1").AsEnumerable().Select(Function(r) CLng(r(0))))
+        Assert.Equal({2L, 3}, volcados())
     End Sub
 
     <Fact>
