@@ -508,21 +508,21 @@ Module Program
     Public Sub reservas_correos(datos As DataTable, dt_parkings As DataTable, desde As Date, hasta As Date)
         Using myconn As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
             myconn.Open()
-            Dim querietext As String = "SELECT empresa, parking, CAST(fecha AS DATE) as dia, SUM(importe) as importe FROM (SELECT [empresa],[vista_reservas_final].[idparking] as parking, CASE WHEN [empresa]='TelPark' then fecha_correo else salida END as fecha ,[Importe] FROM [Parkingestion].[dbo].[vista_reservas_final] inner join parking on [vista_reservas_final].idparking=parking.idparking where anulada is null and (empresa = 'TelPark' or (empresa='ElParking' and equipos='Equinsa'))) datos where fecha between @desde and @hasta Group by empresa, parking, CAST(fecha AS DATE)"
-            Using sqlcommand As New SqlCommand(querietext, myconn)
+            Dim querytext As String = "SELECT empresa, parking, CAST(fecha AS DATE) as dia, SUM(importe) as importe FROM (SELECT [empresa],[vista_reservas_final].[idparking] as parking, CASE WHEN [empresa]='TelPark' then fecha_correo else salida END as fecha ,[Importe] FROM [Parkingestion].[dbo].[vista_reservas_final] inner join parking on [vista_reservas_final].idparking=parking.idparking where anulada is null and (empresa = 'TelPark' or (empresa='ElParking' and equipos='Equinsa'))) datos where fecha between @desde and @hasta Group by empresa, parking, CAST(fecha AS DATE)"
+            Using sqlcommand As New SqlCommand(querytext, myconn)
                 sqlcommand.CommandTimeout = 300
                 sqlcommand.Parameters.AddWithValue("@desde", desde)
                 sqlcommand.Parameters.AddWithValue("@hasta", hasta)
                 Using myreader As SqlDataReader = sqlcommand.ExecuteReader
                     While myreader.Read
-                        Dim nuevapfila As DataRow = datos.NewRow
+                        Dim nuevafila As DataRow = datos.NewRow
 
-                        nuevapfila("Parking") = myreader("parking")
-                        nuevapfila("dia") = myreader("dia")
-                        nuevapfila("Empresa") = myreader("empresa")
-                        nuevapfila("Importe") = myreader("importe")
-                        nuevapfila("tipo") = "Reservas"
-                        datos.Rows.Add(nuevapfila)
+                        nuevafila("Parking") = myreader("parking")
+                        nuevafila("dia") = myreader("dia")
+                        nuevafila("Empresa") = myreader("empresa")
+                        nuevafila("Importe") = myreader("importe")
+                        nuevafila("tipo") = "Reservas"
+                        datos.Rows.Add(nuevafila)
                     End While
                 End Using
             End Using
@@ -531,26 +531,26 @@ Module Program
     Public Sub reservas_misparkings(datos As DataTable, dt_parkings As DataTable, desde As Date, hasta As Date)
         Using myConn As New MySqlConnection(ConfigurationManager.ConnectionStrings("misparkings").ConnectionString)
             myConn.Open()
-            Dim querietext As String = "SELECT id_parking, empresa, date(fecha) as dia, format(SUM(importe), 2, 'es_ES') as importe FROM (SELECT parkings.name, id_parking, Case WHEN id_operator is null then 'MisParkings' else CASE WHEN operator='Elparking' then 'ElParking' ELSE operator END END as empresa, CASE WHEN operator='Parclick' then (CONVERT_TZ(start_datetime, 'UTC', 'Europe/Madrid')) ELSE (CONVERT_TZ(end_datetime, 'UTC', 'Europe/Madrid')) END as fecha, final_price as importe FROM parkapp.complete_bookings inner join parkings on id_parking=parkings.id where id_booking_state=2 AND CASE WHEN operator = 'Parclick' THEN (CONVERT_TZ(start_datetime, 'UTC', 'Europe/Madrid')) ELSE (CONVERT_TZ(end_datetime, 'UTC', 'Europe/Madrid')) END BETWEEN @desde AND @hasta) datos GROUP by name,id_parking, empresa, date(fecha)"
-            Using sqlcommand As New MySqlCommand(querietext, myConn)
+            Dim querytext As String = "SELECT id_parking, empresa, date(fecha) as dia, format(SUM(importe), 2, 'es_ES') as importe FROM (SELECT parkings.name, id_parking, Case WHEN id_operator is null then 'MisParkings' else CASE WHEN operator='Elparking' then 'ElParking' ELSE operator END END as empresa, CASE WHEN operator='Parclick' then (CONVERT_TZ(start_datetime, 'UTC', 'Europe/Madrid')) ELSE (CONVERT_TZ(end_datetime, 'UTC', 'Europe/Madrid')) END as fecha, final_price as importe FROM parkapp.complete_bookings inner join parkings on id_parking=parkings.id where id_booking_state=2 AND CASE WHEN operator = 'Parclick' THEN (CONVERT_TZ(start_datetime, 'UTC', 'Europe/Madrid')) ELSE (CONVERT_TZ(end_datetime, 'UTC', 'Europe/Madrid')) END BETWEEN @desde AND @hasta) datos GROUP by name,id_parking, empresa, date(fecha)"
+            Using sqlcommand As New MySqlCommand(querytext, myConn)
                 sqlcommand.CommandTimeout = 300
                 sqlcommand.Parameters.AddWithValue("@desde", desde)
                 sqlcommand.Parameters.AddWithValue("@hasta", hasta)
                 Using myreader As MySqlDataReader = sqlcommand.ExecuteReader
                     While myreader.Read
-                        Dim nuevapfila As DataRow = datos.NewRow
+                        Dim nuevafila As DataRow = datos.NewRow
                         Dim consulta As String = "idimasdetres = " & myreader("id_parking").ToString()
                         Dim busqueda_parking() = dt_parkings.Select(consulta)
                         If busqueda_parking.Length > 0 Then
-                            nuevapfila("Parking") = Convert.ToInt32(busqueda_parking(0)("idparking"))
+                            nuevafila("Parking") = Convert.ToInt32(busqueda_parking(0)("idparking"))
                         Else
-                            nuevapfila("Parking") = Convert.ToInt32(myreader("id_parking"))
+                            nuevafila("Parking") = Convert.ToInt32(myreader("id_parking"))
                         End If
-                        nuevapfila("dia") = myreader("dia")
-                        nuevapfila("Empresa") = myreader("empresa")
-                        nuevapfila("Importe") = myreader("importe")
-                        nuevapfila("tipo") = "Reservas"
-                        datos.Rows.Add(nuevapfila)
+                        nuevafila("dia") = myreader("dia")
+                        nuevafila("Empresa") = myreader("empresa")
+                        nuevafila("Importe") = myreader("importe")
+                        nuevafila("tipo") = "Reservas"
+                        datos.Rows.Add(nuevafila)
                     End While
                 End Using
             End Using
@@ -732,7 +732,7 @@ Module Program
     End Sub
     Public Sub buscar_datos_grupobolton()
         EscribirLog("[Gestoría] Buscando datos de Grupo Ralrovex...")
-        Dim ultimo_id_gb As DateTime = bulscar_ultimo_id_gb()
+        Dim ultimo_id_gb As DateTime = buscar_ultimo_id_gb()
         Using myConn As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
             myConn.Open()
 
@@ -994,19 +994,19 @@ Module Program
 
 
     Public Function buscar_ultimo_id_externos(ByVal id_parking As Integer, ByVal myConn As SqlConnection) As Date
-        Dim ultimo_id_equinsa As Date = "01/01/2000"
+        Dim ultimo_id_externo As Date = "01/01/2000"
         Using command As New SqlCommand("SELECT TOP 1 ge_fecha FROM gestoria_facturas where ge_id_parking=@id_parking order by ge_fecha DESC", myConn)
             command.CommandTimeout = 120
             command.Parameters.AddWithValue("@id_parking", id_parking)
             Using myreader As SqlDataReader = command.ExecuteReader()
                 While myreader.Read()
-                    ultimo_id_equinsa = myreader("ge_fecha")
+                    ultimo_id_externo = myreader("ge_fecha")
                 End While
             End Using
         End Using
-        Return ultimo_id_equinsa
+        Return ultimo_id_externo
     End Function
-    Public Function bulscar_ultimo_id_gb() As Date
+    Public Function buscar_ultimo_id_gb() As Date
         Dim ultimo_id_gb As Date = "01/01/2000"
         Using myconn As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
             myconn.Open()
