@@ -454,20 +454,12 @@ Module Program
 
                         ' Buscamos los valores en el DataTable con LINQ
 
-                        Dim id_imasdetres2 As Integer
-                        Try
-                            id_imasdetres2 = Convert.ToInt32(id_imasdetres)
-                        Catch
-                            id_imasdetres2 = 0
-                        End Try
-
-
                         Dim rotacionapps As Double = 0
 
                         Dim fila = dtResultados.AsEnumerable().
                             FirstOrDefault(Function(r)
                                                Try
-                                                   Return Convert.ToInt32(r("id_parking")) = id_imasdetres2 AndAlso
+                                                   Return Convert.ToInt32(r("id_parking")) = id_imasdetres AndAlso
                                                           Convert.ToDateTime(r("fecha")).Date = fecha2.Date
                                                Catch
                                                    Return False
@@ -782,7 +774,7 @@ Module Program
                                            Dim ultimo_id_equinsa As DateTime = buscar_ultimo_id_externos(p.Item1, myConn)
 
                                            Dim porcentaje As Double = 100
-                                           Dim aplica_recibo As Double = 0
+                                           Dim aplica_recibo As Boolean = False
                                            Dim datos As (Porcentaje As Double, AplicaRecibo As Boolean)
                                            If porcentajesPorParking.TryGetValue(p.Item1, datos) Then
                                                porcentaje = datos.Porcentaje
@@ -791,7 +783,7 @@ Module Program
 
                                            Dim connectionstring As String = "Server= " & p.Item4 & "\SAGA;User Id=" & p.Item5 & ";Password=" & p.Item6 & ";TrustServerCertificate=True;Initial Catalog=saga;Persist Security Info=True;Connection Timeout=120"
                                            Using myConnEquinsa As New SqlConnection(connectionstring)
-                                               buscar_datos_equinsa(p.Item1, p.Item2, ultimo_id_equinsa, porcentaje, aplica_recibo <> 0, myConnEquinsa, myConn)
+                                               buscar_datos_equinsa(p.Item1, p.Item2, ultimo_id_equinsa, porcentaje, aplica_recibo, myConnEquinsa, myConn)
                                            End Using
                                        End Using
                                        EscribirLog($"[Gestoría] Parking Equinsa ID {p.Item1} descargado con éxito.")
@@ -862,7 +854,7 @@ Module Program
 
                                            ' Buscar porcentaje en el diccionario local
                                            Dim porcentaje As Double = 100
-                                           Dim aplica_recibo As Double = 0
+                                           Dim aplica_recibo As Boolean = False
                                            Dim datos As (Porcentaje As Double, AplicaRecibo As Boolean)
                                            If porcentajesPorParking.TryGetValue(p.Item1, datos) Then
                                                porcentaje = datos.Porcentaje
@@ -871,7 +863,7 @@ Module Program
 
                                            Dim connectionstring As String = "Server=" & p.Item4 & ";User ID=" & p.Item5 & ";Password=" & p.Item6 & ";Persist Security Info=True;Database=3access;Connect Timeout=120"
                                            Using myConnMysql As New MySqlConnection(connectionstring)
-                                               buscar_datos_ImasDtres(p.Item1, p.Item2, ultimo_id_ImasDtres, porcentaje, aplica_recibo <> 0, myConnMysql, myConn)
+                                               buscar_datos_ImasDtres(p.Item1, p.Item2, ultimo_id_ImasDtres, porcentaje, aplica_recibo, myConnMysql, myConn)
                                            End Using
                                        End Using
                                        EscribirLog($"[Gestoría] Parking ImasDtres ID {p.Item1} descargado con éxito.")
@@ -899,10 +891,10 @@ Module Program
                    " AND (p.pa_cancelled IS NULL OR p.pa_cancelled = 0)" &
                    " ORDER BY i.in_dateTime"
 
-        Using command As New MySqlConnector.MySqlCommand(sqlstring, myConn)
+        Using command As New MySqlCommand(sqlstring, myConn)
             command.Parameters.AddWithValue("@idparking", idparking)
             command.Parameters.AddWithValue("@ultimo_id_ImasDtres", ultimo_id_ImasDtres)
-            Using myreader As MySqlConnector.MySqlDataReader = command.ExecuteReader()
+            Using myreader As MySqlDataReader = command.ExecuteReader()
 
                 While myreader.Read()
                     Dim id_ref As Long = Convert.ToInt64(myreader("ge_id_referencia"))
@@ -950,10 +942,6 @@ Module Program
 
                     ' 6. COMPENSATOR si hay factura previa anulada
                     If id_ref > 0 AndAlso in_type = 1 Then
-                        Dim anulada_caja As Decimal = Decimal.Multiply(ge_caja, Decimal.MinusOne)
-                        Dim anulada_datafono As Decimal = Decimal.Multiply(ge_datafono, Decimal.MinusOne)
-                        Dim anulada_importe_neto As Decimal = Decimal.Multiply(importe_neto, Decimal.MinusOne)
-
                         anadir_datos_gestoria_facturas_memoria(
                             idparking,
                             myreader("ge_id_pa").ToString(),
@@ -964,9 +952,9 @@ Module Program
                             "",
                             "",
                             myreader("ge_forma_pago").ToString(),
-                            anulada_datafono,
-                            anulada_caja,
-                            anulada_importe_neto,
+                            -ge_datafono,
+                            -ge_caja,
+                            -importe_neto,
                             "gestoria_facturas"
                         )
                     End If
