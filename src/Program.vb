@@ -13,7 +13,7 @@ Module Program
     Public cadenaconexion As String
 
     ' Sincronizadores para la memoria compartida en paralelo
-    Private semaforo As New SemaphoreSlim(10) ' Límite de demonios concurrentes
+    Private semaforo As New SemaphoreSlim(10) ' Límite de tareas concurrentes
     Private lockHistorico As New Object()
     Private lockGestoriaFacturas As New Object()
     Private lockGestoria As New Object()
@@ -119,13 +119,13 @@ Module Program
         Using sqlConn As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
             sqlConn.Open()
 
-            ' 1. Crear tabla temporal
+            ' Crear tabla temporal
             Dim sqlTempCreate As String = "CREATE TABLE #TempHistorico (idparking INT, dia DATE, total INT, rotacion INT, abonado_reserva INT, facturado FLOAT, fabonado FLOAT, freservas FLOAT, fcaja FLOAT, fbanco FLOAT, cbabonado FLOAT, retiradas FLOAT, frotacionapps FLOAT)"
             Using cmdCreate As New SqlCommand(sqlTempCreate, sqlConn)
                 cmdCreate.ExecuteNonQuery()
             End Using
 
-            ' 2. Bulk Copy de MEMORIA a TEMP
+            ' Bulk Copy de MEMORIA a TEMP
             EscribirLog("[DB] Copiando a tabla temporal (BulkCopy)...")
             Using bulkCopy As New SqlBulkCopy(sqlConn)
                 bulkCopy.DestinationTableName = "#TempHistorico"
@@ -133,7 +133,7 @@ Module Program
                 bulkCopy.WriteToServer(dtHistoricoMemoria)
             End Using
 
-            ' 3. MERGE de tablas
+            ' MERGE de tablas
             EscribirLog("[DB] Ejecutando MERGE contra historico_facturado...")
             Dim sqlMerge As String = "
                 MERGE INTO historico_facturado WITH (ROWLOCK) AS Target
@@ -165,7 +165,7 @@ Module Program
             sqlConn.Open()
             Dim tablaTemp As String = "#Temp" & tablaDestino
 
-            ' 1. Crear tabla temporal usando COLLATE DATABASE_DEFAULT para evitar colisión Latin1_General_CI_AS vs SQL_Latin1_General_CP1_CI_AS
+            ' Crear tabla temporal usando COLLATE DATABASE_DEFAULT para evitar colisión Latin1_General_CI_AS vs SQL_Latin1_General_CP1_CI_AS
             Dim sqlTempCreate As String = $"CREATE TABLE {tablaTemp} (" &
                                           "ge_id_parking INT, ge_id_pa VARCHAR(50) COLLATE DATABASE_DEFAULT, ge_id_operacion BIGINT, ge_fecha DATETIME, " &
                                           "ge_factura VARCHAR(100) COLLATE DATABASE_DEFAULT, ge_cliente VARCHAR(255) COLLATE DATABASE_DEFAULT, " &
@@ -176,7 +176,7 @@ Module Program
                 cmdCreate.ExecuteNonQuery()
             End Using
 
-            ' 2. Bulk Copy
+            ' Bulk Copy
             EscribirLog($"[DB] Copiando a tabla temporal de {tablaDestino} (BulkCopy)...")
             Using bulkCopy As New SqlBulkCopy(sqlConn)
                 bulkCopy.DestinationTableName = tablaTemp
@@ -184,7 +184,7 @@ Module Program
                 bulkCopy.WriteToServer(dt)
             End Using
 
-            ' 3. MERGE
+            ' MERGE
             EscribirLog($"[DB] Ejecutando MERGE contra {tablaDestino}...")
             Dim sqlMerge As String = $"
                 MERGE INTO {tablaDestino} WITH (ROWLOCK) AS Target
@@ -678,7 +678,7 @@ Module Program
     ByVal ge_nif As String,
     ByVal ge_cp As String,
     ByVal ge_forma_pago As String, ByVal ge_datafono As Decimal, ByVal ge_caja As Decimal, ByVal ge_total As Decimal, ByVal base_de_datos As String)
-        ' Bloqueos seguros y añadir a la DataTable en memoria local, evitando transacciones naked saturando el motor
+        ' Bloqueos seguros y añadir a la DataTable en memoria local, sin transacciones sueltas que saturen el motor
         If base_de_datos = "gestoria_facturas" Then
             SyncLock lockGestoriaFacturas
                 dtGestoriaFacturasMemoria.Rows.Add(ge_id_parking, ge_id_pa, ge_id_operacion, ge_fecha, ge_factura, ge_cliente, ge_nif, ge_cp, ge_forma_pago, ge_datafono, ge_caja, ge_total)
@@ -820,7 +820,7 @@ Module Program
     Public Sub buscar_parkings_imasdtres()
 
         EscribirLog("[Gestoría] Preparando descarga de facturas ImasDtres...")
-        ' 1. LEER LOS DATOS PRINCIPALES
+        ' LEER LOS DATOS PRINCIPALES
         Dim listaParkings As New List(Of (Integer, String, String, String, String, String))()
         Using myConn As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
             myConn.Open()
@@ -841,7 +841,7 @@ Module Program
             End Using
         End Using
 
-        ' 2. PROCESAR EN PARALELO
+        ' PROCESAR EN PARALELO
         Dim tasks As New List(Of Task)()
         For Each p In listaParkings
             tasks.Add(Task.Run(Async Function()
@@ -906,10 +906,10 @@ Module Program
                     Dim in_isPrinted As Integer = Convert.ToInt32(myreader("in_isPrinted"))
                     Dim importe_bruto As Decimal = Convert.ToDecimal(myreader("importe_bruto"))
 
-                    ' 2. Calculamos importe neto (solo porcentaje)
+                    ' Calculamos importe neto (solo porcentaje)
                     Dim importe_neto As Decimal = importe_bruto
 
-                    ' 3. Determinamos si es factura o recibo
+                    ' Determinamos si es factura o recibo
                     Dim es_factura As Boolean
                     If in_pa_method = 2 Or in_pa_method = 3 Then
                         es_factura = True
@@ -925,12 +925,12 @@ Module Program
                         es_factura = True
                     End If
 
-                    ' 4. Aplicamos porcentaje solo si es recibo
+                    ' Aplicamos porcentaje solo si es recibo
                     If Not es_factura Then
                         importe_neto = (importe_bruto * porcentaje) / 100
                     End If
 
-                    ' 5. Calculamos campos gestoria según método de pago
+                    ' Calculamos campos gestoria según método de pago
                     Dim ge_caja As Decimal = 0
                     Dim ge_datafono As Decimal = 0
 
@@ -940,7 +940,7 @@ Module Program
                         ge_caja = importe_neto
                     End If
 
-                    ' 6. COMPENSATOR si hay factura previa anulada
+                    ' Compensación si hay factura previa anulada
                     If id_ref > 0 AndAlso in_type = 1 Then
                         anadir_datos_gestoria_facturas_memoria(
                             idparking,
@@ -959,7 +959,7 @@ Module Program
                         )
                     End If
 
-                    ' 7. INSERTAR REGISTRO ACTUAL
+                    ' INSERTAR REGISTRO ACTUAL
                     anadir_datos_gestoria_facturas_memoria(
                         idparking,
                         myreader("ge_id_pa").ToString(),
